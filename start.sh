@@ -7,10 +7,22 @@ if ! command -v fastcgi-mono-server4 >/dev/null || ! command -v nginx >/dev/null
   apt-get update
   DEBIAN_FRONTEND=noninteractive apt-get install -y mono-runtime libmono-system-web4.0-cil mono-mcs mono-fastcgi-server4 nginx
 fi
+if ! command -v pg_ctlcluster >/dev/null; then
+  apt-get update
+  DEBIAN_FRONTEND=noninteractive apt-get install -y postgresql
+fi
+service postgresql start
+if ! runuser -u postgres -- psql -lqt | grep -qw Test_DataBase; then
+  runuser -u postgres -- createuser -s root 2>/dev/null || true
+  createdb -h /var/run/postgresql Test_DataBase
+  psql -h /var/run/postgresql -d Test_DataBase -q -v ON_ERROR_STOP=1 -f "$root/src/Test_DataBase.sql"
+fi
 dotnet build "$root/src" -nologo -v q
+dotnet build "$root/stubs/SqlServer" -nologo -v q
 mkdir -p "$run"
 pkill -f "nginx -c $run/" || true
 pkill -f "applications=/:$root/src" || true
+pkill -f "$root/stubs/SqlServer/bin" || true
 sleep 1
 cat > "$run/nginx.conf" <<CONF
 user root;
@@ -34,6 +46,7 @@ http {
 }
 CONF
 cd "$run"
+setsid dotnet "$root/stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll" "Host=/var/run/postgresql" </dev/null >sqlserver.log 2>&1 &
 setsid fastcgi-mono-server4 /applications=/:"$root/src" /socket=tcp:127.0.0.1:9000 </dev/null >fastcgi.log 2>&1 &
 nginx -c "$run/nginx.conf" </dev/null >>"$run/nginx.log" 2>&1
 for i in $(seq 60); do

@@ -29,7 +29,9 @@ Public Class PageTests
     <Fact>
     Public Sub UploadOfATooLongLicenseEndsInTheErrorPageAndStoresNothing()
         Dim id As String = NewId()
-        Assert.Equal(HttpStatusCode.InternalServerError, Upload("IfProv,License" & vbLf & id & ",123456789012345678901" & vbLf).StatusCode)
+        Dim response As HttpResponseMessage = Upload("IfProv,License" & vbLf & id & ",123456789012345678901" & vbLf)
+        Assert.Equal(HttpStatusCode.InternalServerError, response.StatusCode)
+        Assert.Contains("value too long", response.Content.ReadAsStringAsync().Result)
         Assert.Equal(0L, CLng(Query("SELECT count(*) FROM PROVIDER WHERE IfProv = @id", id)))
     End Sub
 

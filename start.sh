@@ -3,13 +3,9 @@
 set -e
 root=$(cd "$(dirname "$0")" && pwd)
 run=$root/run
-if ! command -v fastcgi-mono-server4 >/dev/null || ! command -v nginx >/dev/null || ! command -v mcs >/dev/null; then
+if ! command -v fastcgi-mono-server4 >/dev/null || ! command -v nginx >/dev/null || ! command -v mcs >/dev/null || ! command -v pg_ctlcluster >/dev/null; then
   apt-get update
-  DEBIAN_FRONTEND=noninteractive apt-get install -y mono-runtime libmono-system-web4.0-cil mono-mcs mono-fastcgi-server4 nginx
-fi
-if ! command -v pg_ctlcluster >/dev/null; then
-  apt-get update
-  DEBIAN_FRONTEND=noninteractive apt-get install -y postgresql
+  DEBIAN_FRONTEND=noninteractive apt-get install -y mono-runtime libmono-system-web4.0-cil mono-mcs mono-fastcgi-server4 nginx postgresql
 fi
 service postgresql start
 if ! runuser -u postgres -- psql -lqt | grep -qw Test_DataBase; then

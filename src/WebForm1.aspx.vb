@@ -59,7 +59,7 @@ Public Class WebForm1
         Dim strProvErrorFile As String
         Dim sqlParam As SqlParameter
 
-        strConnection = "server=(local);database=Test_DataBase;UID=sa;pwd=<password>;"
+        strConnection = ConfigurationManager.ConnectionStrings("Test_DataBase").ConnectionString
         Dim fileName As String = Path.GetFileName(txtFileToUpload.PostedFile.FileName)
 
         strProvdeFileLocation = "C:\Soldetia\"

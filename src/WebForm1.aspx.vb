@@ -63,7 +63,7 @@ Public Class WebForm1
         Dim fileName As String = Path.GetFileName(txtFileToUpload.PostedFile.FileName)
 
         strProvdeFileLocation = "C:\Soldetia\"
-        strProviderFile = "PROVIDER_FILE_" & System.DateTime.Now.ToString("MMddyyyyhhmmss") & ".txt"
+        strProviderFile = "PROVIDER_FILE_" & System.DateTime.Now.ToString("MMddyyyyHHmmssfff") & ".txt"
         strProvErrorFile = strProvdeFileLocation & strProviderFile
 
         'Save the physical file to local directory

@@ -162,8 +162,8 @@ Public Class WebForm1
         Catch ex As Exception
             Throw ex
         Finally
-            sw.Close()
-            fs.Close()
+            If Not sw Is Nothing Then sw.Close()
+            If Not fs Is Nothing Then fs.Close()
         End Try
 
     End Sub

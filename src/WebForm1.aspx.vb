@@ -55,21 +55,21 @@ Public Class WebForm1
     Private Function UploadData(ByRef FileToUpload As HtmlInputFile) As Boolean
         Dim strConnection As String
         Dim strProviderFile As String = String.Empty
-        Dim strProvdeFileLocation As String
-        Dim strProvErrorFile As String
+        Dim strProviderFileLocation As String
+        Dim strProviderFilePath As String
         Dim sqlParam As SqlParameter
 
         strConnection = ConfigurationManager.ConnectionStrings("Test_DataBase").ConnectionString
         Dim fileName As String = Path.GetFileName(txtFileToUpload.PostedFile.FileName)
 
-        strProvdeFileLocation = "C:\Soldetia\"
+        strProviderFileLocation = "C:\Soldetia\"
         strProviderFile = "PROVIDER_FILE_" & System.DateTime.Now.ToString("MMddyyyyHHmmssfff") & ".txt"
-        strProvErrorFile = strProvdeFileLocation & strProviderFile
+        strProviderFilePath = strProviderFileLocation & strProviderFile
 
         'Save the physical file to local directory
-        SaveTheFileToDiskAndRename(FileToUpload, strProvdeFileLocation, strProvErrorFile)
+        SaveTheFileToDiskAndRename(FileToUpload, strProviderFileLocation, strProviderFilePath)
         'Read the Data from local directory file and save in string
-        strProviderFile = ReadFromProviderFile(strProvdeFileLocation, strProviderFile)
+        strProviderFile = ReadFromProviderFile(strProviderFileLocation, strProviderFile)
 
         Try
             If Not strProviderFile = String.Empty Then

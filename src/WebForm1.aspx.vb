@@ -60,7 +60,6 @@ Public Class WebForm1
         Dim sqlParam As SqlParameter
 
         strConnection = ConfigurationManager.ConnectionStrings("Test_DataBase").ConnectionString
-        Dim fileName As String = Path.GetFileName(txtFileToUpload.PostedFile.FileName)
 
         strProviderFileLocation = "C:\Soldetia\"
         strProviderFile = "PROVIDER_FILE_" & System.DateTime.Now.ToString("MMddyyyyHHmmssfff") & ".txt"
@@ -95,19 +94,16 @@ Public Class WebForm1
         Dim achOleDbConnection As OleDbConnection
         Dim provDataString As String
         Dim sSql As String
-        Dim metaDataFilePath As String
         Const PROVIDER_DATA As String = "Providers"
         Const PROVIDER As String = "Provider"
 
         fileInfo = New FileInfo(filePath & fileName)
 
         provDataset = New DataSet(PROVIDER_DATA)
-        metaDataFilePath = filePath
         CreateSchemaINIFile(filePath, fileName)
         Try
             If fileInfo.Exists Then
-                achOleDbConnection = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & metaDataFilePath & ";Extended Properties=Text")
-                sSql = String.Empty
+                achOleDbConnection = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & filePath & ";Extended Properties=Text")
                 sSql = "Select * from [" & fileName & "]"
 
                 Dim oleAdapter As New OleDbDataAdapter(sSql, achOleDbConnection)
@@ -137,12 +133,9 @@ Public Class WebForm1
     Private Sub CreateSchemaINIFile(ByVal filePath As String, ByVal UploadfileName As String)
         Dim schemaIniFilePath As String
         Dim fs As FileStream
-        Dim sr As StreamReader
-        Dim flag As Boolean = False
         Dim sw As StreamWriter
 
-        schemaIniFilePath = "Schema.ini"
-        schemaIniFilePath = filePath & schemaIniFilePath
+        schemaIniFilePath = filePath & "Schema.ini"
 
         Try
             If Not File.Exists(schemaIniFilePath) Then

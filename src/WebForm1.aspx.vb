@@ -78,7 +78,7 @@ Public Class WebForm1
                 ExecuteNonQuery(strConnection, CommandType.StoredProcedure, "BULK_UPLOAD_XML_DATA", _
                                 New SqlParameter("@PROVDATA", strProviderFile), _
                                 sqlParam)
-                Return CBool(Fix(sqlParam.Value))
+                Return CBool(sqlParam.Value)
             End If
         Catch ex As Exception
             Throw ex
@@ -115,7 +115,7 @@ Public Class WebForm1
                     .Tables(0).Columns(1).ColumnName = COL_LICENSE
                 End With
 
-                provDataString = provDataset.GetXml.ToString
+                provDataString = provDataset.GetXml
             End If
         Catch ex As Exception
             Throw ex
